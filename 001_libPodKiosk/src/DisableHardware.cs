@@ -23,9 +23,9 @@ namespace libPodKiosk {
         }
 
         private static void StopServices(bool stop) {
-            System.ServiceProcess.ServiceController[] services = System.ServiceProcess.ServiceController.GetServices();
             System.ServiceProcess.ServiceController service = null;
             try {
+                System.ServiceProcess.ServiceController[] services = System.ServiceProcess.ServiceController.GetServices();
                 for(int i = 0; i < services.Length; i++) {
                     service = null;
                     // Only these two digitizer service names are controlled; all others are
