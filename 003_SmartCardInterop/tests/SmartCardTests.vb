@@ -112,7 +112,6 @@ Public Class SmartCardTests
         Assert.True(Card.IsValid)
 
         ' The setup write is refused for a card with a balance and no resident, so purse 2 stays.
-        CardFields(14) = "0000"
         Array.Copy(New String() {"0000", "00", "00"}, 0, CardFields, 19, 3)
         CardFields(13) = "0000"
         InsertCard(CardFields)
