@@ -65,11 +65,13 @@ namespace PodMonitorServiceStub {
         }
 
         public void EnableIE() {
-            IEEnabled = Print("EnableIE");
+            Print("EnableIE");
+            IEEnabled = true;
         }
 
         public void DisableIE() {
-            IEEnabled = !Print("DisableIE");
+            Print("DisableIE");
+            IEEnabled = false;
         }
 
         // True when every listed web site answers an HTTP request, whatever its status.
