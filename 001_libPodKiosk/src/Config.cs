@@ -88,15 +88,18 @@ namespace libPodKiosk {
 				// the same line.
 				Guid.TryParse(lines[(int)ConfigFormat.KioskGuid], out kioskGUID);
 				
-				// Focus settings are optional and only read when the file has more than the four
-				// base lines; otherwise they keep their defaults (false and 0).
+				// Focus settings are optional: each is read only when the file has its line after
+				// the four base lines; otherwise it keeps its default (false or 0).
 				if(lines.Length > 4){			
 					focusOverride = Boolean.Parse(lines[(int)ConfigFormat.FocusOverride]);
 					// The file order is FocusStart, FocusMax, FocusStep (positions 5, 6, 7), not
 					// the order of these assignments.
-					focusStart = int.Parse(lines[(int)ConfigFormat.FocusStart]);
-					focusStep = int.Parse(lines[(int)ConfigFormat.FocusStep]);
-					focusMax = int.Parse(lines[(int)ConfigFormat.FocusMax]);
+					if(lines.Length > (int)ConfigFormat.FocusStart)
+						focusStart = int.Parse(lines[(int)ConfigFormat.FocusStart]);
+					if(lines.Length > (int)ConfigFormat.FocusStep)
+						focusStep = int.Parse(lines[(int)ConfigFormat.FocusStep]);
+					if(lines.Length > (int)ConfigFormat.FocusMax)
+						focusMax = int.Parse(lines[(int)ConfigFormat.FocusMax]);
 				}
 
 			} else {

@@ -34,20 +34,26 @@ namespace libPodKiosk {
                         service = new System.ServiceProcess.ServiceController(services[i].ServiceName);
                     }
                     if(service != null) {
-                        if(stop) {
-                            // Only a Running service is stopped and only a Stopped one started, so
-                            // services in a pending state are left alone. Stop and Start return
-                            // without waiting for the new state.
-                            if(service.Status == System.ServiceProcess.ServiceControllerStatus.Running) {
-                                service.Stop();
-                                _log.Info("Stopped " + services[i].ServiceName);
+                        // A service that fails to change is logged, and the loop goes on to the other.
+                        try {
+                            if(stop) {
+                                // Only a Running service is stopped and only a Stopped one started, so
+                                // services in a pending state are left alone. Stop and Start return
+                                // without waiting for the new state.
+                                if(service.Status == System.ServiceProcess.ServiceControllerStatus.Running) {
+                                    service.Stop();
+                                    _log.Info("Stopped " + services[i].ServiceName);
+                                }
+                            }
+                            if(!stop) {
+                                if(service.Status == System.ServiceProcess.ServiceControllerStatus.Stopped) {
+                                    service.Start();
+                                    _log.Info("Started " + services[i].ServiceName);
+                                }
                             }
                         }
-                        if(!stop) {
-                            if(service.Status == System.ServiceProcess.ServiceControllerStatus.Stopped) {
-                                service.Start();
-                                _log.Info("Started " + services[i].ServiceName);
-                            }
+                        catch(Exception e) {
+                            _log.Error("Could not change " + services[i].ServiceName + ": " + e.Message);
                         }
                     }
                 }
@@ -81,7 +87,7 @@ namespace libPodKiosk {
                     foreach(string line in lines) {
                         // Each line is one call to the tool, with fields separated by '|'.
                         tokens = line.Split(delimiter);
-                        if(tokens.Length > 0) {
+                        if(tokens.Length == 1 || tokens.Length == 3) {
                             string argumentsPattern = string.Empty;
 
                             if(tokens.Length == 3) {

@@ -55,6 +55,11 @@ public class LibPodKioskTests {
         Assert.False(config.FocusOverride);
         Assert.Equal(0, config.FocusStart + config.FocusMax + config.FocusStep);
 
+        // A focus line that the file lacks keeps its value.
+        config = Load("http://kiosk/page.aspx", "Kiosk-7", "5", "1000", "True", "10");
+        Assert.True(config.FocusOverride);
+        Assert.Equal(new[] { 10, 0, 0 }, new[] { config.FocusStart, config.FocusMax, config.FocusStep });
+
         Guid id = Guid.NewGuid();
         config = Load("http://kiosk/page.aspx", id.ToString(), "4", "1000", "True", "10", "90", "5");
         Assert.Equal(id, config.KioskGUID);
@@ -75,15 +80,15 @@ public class LibPodKioskTests {
     [Fact]
     public void ANonZeroExitCodeIsLoggedAsAnError() {
         MemoryAppender memory = LogManager.GetRepository().GetAppenders().OfType<MemoryAppender>().Single();
-        // A line of two fields gives the tool no arguments, and the stand-in refuses the call.
-        File.WriteAllLines(DeviceList, new[] { "a|b", "c" });
+        // In place of the stand-in, a tool that exits with 1.
+        File.WriteAllText("/install/DisableDevice.exe", "#!/bin/sh\nexit 1\n");
+        File.WriteAllLines(DeviceList, new[] { "c" });
         memory.Clear();
         DisableHardware.StopHardware(true);
         string[] messages = memory.GetEvents().Select(e => e.Level + " " + e.RenderedMessage).ToArray();
         Assert.Equal(new[] {
             "INFO Stop Hardware",
-            "ERROR Disable Device has exited with an error. For more details check the event log. C:\\install\\DisableDevice.exe ",
-            "INFO Disable Device ran successfully: C:\\install\\DisableDevice.exe False \"c\"" }, messages);
+            "ERROR Disable Device has exited with an error. For more details check the event log. C:\\install\\DisableDevice.exe False \"c\"" }, messages);
     }
 
     [Fact]
