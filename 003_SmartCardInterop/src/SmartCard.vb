@@ -317,7 +317,7 @@ Public Class SmartCard
                     SetAllowRemoveCardDialog(0)
                     SetAllowWriteCardProgressBar(0)
                     SetAllowSystemKeyConfirmation(0)
-                    SetEnableBalanceDisplay(0)
+                    SetEnableBalanceDisplay(1)
                     SetEnableReturnButton(0)
                     MyStatus.ErrorCode = SmartCardError.SmartCardErrorEnum.Success
                 End If
@@ -1159,6 +1159,7 @@ Public Class SmartCard
             End If
 
             FinalizeCard()
+            Me.Disposed = True
         End If
     End Sub
 #End Region
