@@ -243,7 +243,7 @@ Public Class Service1
                                     ScriptFile = New FileInfo(Path.Combine(TempDirectory, "PreUpdateScript.bat"))
                                     If ScriptFile.Exists Then
                                         Dim PreUpdateStartInfo As New ProcessStartInfo()
-                                        PreUpdateStartInfo.WorkingDirectory = Path.GetDirectoryName(TempDirectory)
+                                        PreUpdateStartInfo.WorkingDirectory = TempDirectory
                                         PreUpdateStartInfo.FileName = Path.Combine(TempDirectory, "PreUpdateScript.bat")
                                         PreUpdateStartInfo.CreateNoWindow = True
                                         Status = Me.SendStatusUpdate(UpdateService, SecurityToken, Configuration.Type, Identifier, UpdateStatus.PreUpdateScript)
@@ -266,7 +266,7 @@ Public Class Service1
                                     If ScriptFile.Exists Then
 
                                         Dim PostUpdateStartInfo As New ProcessStartInfo()
-                                        PostUpdateStartInfo.WorkingDirectory = Path.GetDirectoryName(TempDirectory)
+                                        PostUpdateStartInfo.WorkingDirectory = TempDirectory
                                         PostUpdateStartInfo.FileName = Path.Combine(TempDirectory, "PostUpdateScript.bat")
                                         PostUpdateStartInfo.CreateNoWindow = True
                                         Status = Me.SendStatusUpdate(UpdateService, SecurityToken, Configuration.Type, Identifier, UpdateStatus.PostUpdateScript)

@@ -105,17 +105,35 @@ Public Class Service1Tests
         Timer(Service).Stop()
         Assert.True(IO.File.Exists(IO.Path.Combine("C:\install\temp", "PreUpdateScript.bat")))
 
-        ' On Linux the .bat files can't be started; each step is reported before it starts them.
+        ' Mono starts C:\install\temp/X.bat as /install/temp/X.bat, in the working folder that it
+        ' names C:/install/temp: there each script leaves a file, by a path relative to where it runs.
+        If IO.Directory.Exists("C:") Then IO.Directory.Delete("C:", True)
+        IO.Directory.CreateDirectory("C:/install/temp")
+        IO.Directory.CreateDirectory("/install/temp")
+        For Each Script In {"PreUpdateScript", "PostUpdateScript"}
+            IO.File.WriteAllText("/install/temp/" & Script & ".bat", "#!/bin/sh" & vbLf & "touch " & Script & ".ran" & vbLf)
+            Process.Start("chmod", "+x /install/temp/" & Script & ".bat").WaitForExit()
+        Next
         Tick(Service)
         Assert.Equal(Status.PreUpdateScript, CType(Stub.Operations(Kiosk), Status))
+        WaitForFile("C:/install/temp/PreUpdateScript.ran")
         Tick(Service)
         Assert.Equal(Status.PostUpdateScript, CType(Stub.Operations(Kiosk), Status))
+        WaitForFile("C:/install/temp/PostUpdateScript.ran")
         Tick(Service)
         Assert.Equal(Status.Idle, CType(Stub.Operations(Kiosk), Status))
         Assert.Equal("1.0.0.0", Stub.Versions(Kiosk))
         Assert.Equal(30000.0, Timer(Service).Interval)
         Tick(Service)
         Assert.Equal(300000.0, Timer(Service).Interval)
+    End Sub
+
+    Private Shared Sub WaitForFile(ByVal Name As String)
+        Dim Waited = Stopwatch.StartNew()
+        Do Until IO.File.Exists(Name)
+            Assert.True(Waited.Elapsed.TotalSeconds < 10, Name & " was not made")
+            Threading.Thread.Sleep(100)
+        Loop
     End Sub
 
     <Fact>
