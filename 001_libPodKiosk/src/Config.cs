@@ -90,7 +90,7 @@ namespace libPodKiosk {
 				
 				// Focus settings are optional: each is read only when the file has its line after
 				// the four base lines; otherwise it keeps its default (false or 0).
-				if(lines.Length > 4){			
+				if(lines.Length > (int)ConfigFormat.FocusOverride){			
 					focusOverride = Boolean.Parse(lines[(int)ConfigFormat.FocusOverride]);
 					// The file order is FocusStart, FocusMax, FocusStep (positions 5, 6, 7), not
 					// the order of these assignments.
