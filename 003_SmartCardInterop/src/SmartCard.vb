@@ -220,7 +220,7 @@ Public Class SmartCard
                 ' a slow event handler never overlaps the next tick.
                 _PollTimer.Stop()
                 _TimerCount = _TimerCount + 1
-                Dim CardPresent As Object = IsCardPresent()
+                Dim CardPresent As Boolean = IsCardPresent()
                 ' _CardPresent starts False, so a card already in the reader is reported as
                 ' inserted on the first tick. Events fire only on a change of state, so a card
                 ' left in the reader is not read again.
@@ -405,7 +405,7 @@ Public Class SmartCard
             Else
                 MyStatus.ErrorCode = SmartCardError.SmartCardErrorEnum.GenericError
                 Dim Buffer As New System.Text.StringBuilder(300)
-                GetError(MyRetValue, Buffer, Convert.ToUInt16(300))
+                GetError(MyRetValue, Buffer, 300)
                 MyStatus.ErrorMessage = Buffer.ToString
             End If
 
@@ -481,7 +481,7 @@ Public Class SmartCard
                         ' ReadCard splits the card string by position, so the order here must
                         ' match SmartCardStructure exactly or the next read maps fields wrongly.
                         ' No trailing separator is added, so SplitCard's padding is not written.
-                        WriteString.Append(InstallationID & Field_Separator & CardType & Field_Separator & CSN & Field_Separator & CIB & Field_Separator & CardStatus & Field_Separator & LockStatus & Field_Separator & Language & Field_Separator & GroupCode & Field_Separator & ExpirationYear & Field_Separator & ExpirationMonth & Field_Separator & ExpirationDay & Field_Separator & PurseType1 & Field_Separator & Balance & Field_Separator & PIN & Field_Separator & MDBCountryCode & Field_Separator & MDBScaleFactor & Field_Separator & MDBNumDecimals & Field_Separator & ISOCountryCode & Field_Separator & ISOCurrencyExp & Field_Separator & CBRCounter & Field_Separator & CBRDay & Field_Separator & CBRTry & Field_Separator & Purse1Status & Field_Separator & Purse2Type & Field_Separator & Purse2Balance & Field_Separator & Purse2Status & Field_Separator & P2PIN & Field_Separator & P2ExpirationYear & Field_Separator & P2ExpirationMonth & Field_Separator & P2ExpirationDay & Field_Separator & P2CBRCounter & Field_Separator & P2CBRDay & Field_Separator & P2CBRTry & Field_Separator & P2MDBCountryCode & Field_Separator & P2MDBScaleFactor & Field_Separator & P2MDBNumDecimals & Field_Separator & P2ISOCountryCode & Field_Separator & P2ISOCurrencyExp)
+                        WriteString.Append(InstallationID & Field_Separator & CardType & Field_Separator & CSN & Field_Separator & CIB & Field_Separator & CardStatus & Field_Separator & LockStatus & Field_Separator & Language & Field_Separator & GroupCode & Field_Separator & ExpirationYear & Field_Separator & ExpirationMonth & Field_Separator & ExpirationDay & Field_Separator & Purse1Type & Field_Separator & Balance & Field_Separator & PIN & Field_Separator & MDBCountryCode & Field_Separator & MDBScaleFactor & Field_Separator & MDBNumDecimals & Field_Separator & ISOCountryCode & Field_Separator & ISOCurrencyExp & Field_Separator & CBRCounter & Field_Separator & CBRDay & Field_Separator & CBRTry & Field_Separator & Purse1Status & Field_Separator & Purse2Type & Field_Separator & Purse2Balance & Field_Separator & Purse2Status & Field_Separator & P2PIN & Field_Separator & P2ExpirationYear & Field_Separator & P2ExpirationMonth & Field_Separator & P2ExpirationDay & Field_Separator & P2CBRCounter & Field_Separator & P2CBRDay & Field_Separator & P2CBRTry & Field_Separator & P2MDBCountryCode & Field_Separator & P2MDBScaleFactor & Field_Separator & P2MDBNumDecimals & Field_Separator & P2ISOCountryCode & Field_Separator & P2ISOCurrencyExp)
                         ' The cache is invalidated before the write whatever the outcome. After
                         ' any WriteCard call that gets this far, the caller must ReadCard again
                         ' before reading properties.
@@ -493,7 +493,7 @@ Public Class SmartCard
                         Else
                             MyStatus.ErrorCode = SmartCardError.SmartCardErrorEnum.GenericError
                             Dim Buffer As New System.Text.StringBuilder(300)
-                            GetError(MyRetValue, Buffer, Convert.ToUInt16(300))
+                            GetError(MyRetValue, Buffer, 300)
                             MyStatus.ErrorMessage = Buffer.ToString
                         End If
                     End If
@@ -519,7 +519,7 @@ Public Class SmartCard
 
         Private _ResidentID As String
         Private _CurrentBalance As Integer
-        Private _CSN
+        Private _CSN As String
         Private _SmartCardResult As SmartCardError.SmartCardErrorEnum
 
         Public Property ResidentID() As String
@@ -580,8 +580,8 @@ Public Class SmartCard
         ' string read as empty strings instead of raising an index error. A full card string gains
         ' extra empty elements at the end. WriteCard rebuilds the string from the properties, so
         ' those elements never reach the card.
-        Dim EmptyString As String = CardString & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator
-        Return Split(EmptyString, Field_Separator)
+        Dim PaddedCardString As String = CardString & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator & Field_Separator
+        Return Split(PaddedCardString, Field_Separator)
 
     End Function
 
@@ -685,7 +685,7 @@ Public Class SmartCard
             End If
         End Get
     End Property
-    Private ReadOnly Property PurseType1() As String
+    Private ReadOnly Property Purse1Type() As String
         Get
             If Not _IsCardValid Then
                 Throw New Exception("Invalid Card Data")
