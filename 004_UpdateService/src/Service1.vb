@@ -145,7 +145,7 @@ Public Class Service1
     ''' </summary>
     ''' <param name="args">String[]</param>
     Protected Overrides Sub OnStart(ByVal args As String())
-        Log4NET.Config.XmlConfigurator.Configure()
+        log4net.Config.XmlConfigurator.Configure()
         _log = LogManager.GetLogger(Me.GetType())
 
         Configuration = Config.ConfigFile
@@ -190,12 +190,9 @@ Public Class Service1
             Dim Status As wsUpdateOperationCompleteReponse
             Try
                 UpdateService = New SoftwareUpdateServiceClient("WSHttpBinding_ISoftwareUpdateService")
-                Dim GetUpdateStatus As New wsUpdateResponse
-                Dim CurrentOperation As New wsUpdateGetOperationResponse
-                Status = New wsUpdateOperationCompleteReponse
-                Dim VerifyStatus As New wsUpdateVerificationReponse
+                Dim GetUpdateStatus As wsUpdateResponse
                 Dim TempDirectory As String = ""
-                Dim UpdateFilePath As String = ""
+                Dim CurrentOperation As wsUpdateGetOperationResponse
                 CurrentOperation = UpdateService.GetCurrentOperation(SecurityToken, Configuration.Type, Identifier)
                 If CurrentOperation.Success AndAlso CurrentOperation.Operation <> UpdateStatus.Idle AndAlso CurrentOperation.Operation <> UpdateStatus.UpdateFailed Then
                     Me.timUpdateTimer.Interval = ThirtySeconds
@@ -210,7 +207,6 @@ Public Class Service1
                                     Select Case CType(Me.Configuration.Type, SoftwareType)
                                         Case SoftwareType.PodKioskShell
                                             TempDirectory = KioskTempPath
-                                            UpdateFilePath = Path.Combine(TempDirectory, "update.zip")
                                             Dim dir As New DirectoryInfo(TempDirectory)
                                             If Not dir.Exists Then Directory.CreateDirectory(TempDirectory)
                                             ' Delete files in the temp folder.
