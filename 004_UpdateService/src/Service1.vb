@@ -191,8 +191,8 @@ Public Class Service1
             Try
                 UpdateService = New SoftwareUpdateServiceClient("WSHttpBinding_ISoftwareUpdateService")
                 Dim GetUpdateStatus As wsUpdateResponse
-                Dim TempDirectory As String = ""
                 Dim CurrentOperation As wsUpdateGetOperationResponse
+                Dim TempDirectory As String = ""
                 CurrentOperation = UpdateService.GetCurrentOperation(SecurityToken, Configuration.Type, Identifier)
                 If CurrentOperation.Success AndAlso CurrentOperation.Operation <> UpdateStatus.Idle AndAlso CurrentOperation.Operation <> UpdateStatus.UpdateFailed Then
                     Me.timUpdateTimer.Interval = ThirtySeconds
